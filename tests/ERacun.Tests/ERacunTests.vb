@@ -1,0 +1,37 @@
+Imports Xunit
+
+Public Class LoadTests
+    <Fact>
+    Public Sub WithoutInvoiceFileSendStaysDisabled()
+        Using run As New ERacunRun("MojERacun")
+            run.Start("http://127.0.0.1:" & ERacunRun.FreePort() & "/moj-eracun/")
+            run.Click(ERacunRun.SendButton)
+            run.Close()
+            Assert.Null(run.Read("status.txt"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InvalidInvoiceIsLoggedAndSendStaysDisabled()
+        Using run As New ERacunRun("MojERacun", "ERacun.JSon", ERacunRun.MojERacunJson("nije XML"))
+            run.Start("http://127.0.0.1:" & ERacunRun.FreePort() & "/moj-eracun/")
+            run.Click(ERacunRun.SendButton)
+            run.Close()
+            Assert.Null(run.Read("status.txt"))
+            Assert.Contains("EXCEPTION", run.Read("sendLog.txt"))
+        End Using
+    End Sub
+End Class
+
+Public Class MojERacunTests
+    <Fact>
+    Public Sub FailedConnectionIsCommunicationError()
+        Using run As New ERacunRun("MojERacun", "ERacun.JSon", ERacunRun.MojERacunJson(ERacunRun.Invoice("7-1-1")))
+            run.Send("http://127.0.0.1:" & ERacunRun.FreePort() & "/moj-eracun/")
+            Assert.Equal("0 7-1-1", run.Read("status.txt"))
+            Dim log = run.Read("sendLog.txt")
+            Assert.Contains("Moj-eRačun: Slanje računa broj: 7-1-1", log)
+            Assert.Contains("EXCEPTION", log)
+        End Using
+    End Sub
+End Class

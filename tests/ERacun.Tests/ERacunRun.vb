@@ -85,3 +85,28 @@ Public Class ERacunRun
         listener.Stop()
     End Function
 End Class
+
+''' <summary>
+''' The ERacunServis stand-in, started as the README starts it, on a free port, with one IE-Računi
+''' account.
+''' </summary>
+Public Class Servis
+    Implements IDisposable
+
+    Public Const Username As String = "korisnik", Password As String = "lozinka", OIB As String = "12345678901", Token As String = "tajna"
+    Public ReadOnly Url As String
+    Private ReadOnly _process As Process
+
+    Public Sub New()
+        Dim port = ERacunRun.FreePort()
+        Dim args = String.Join(" ", {Path.Combine(AppContext.BaseDirectory, "ERacunServis.exe"), port, Username, Password, OIB, Token})
+        _process = Process.Start(New ProcessStartInfo("mono", args) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        ' It prints its first line once it listens.
+        Assert.NotNull(_process.StandardOutput.ReadLine())
+        Url = "http://127.0.0.1:" & port & "/"
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _process.Kill()
+    End Sub
+End Class

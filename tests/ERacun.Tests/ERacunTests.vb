@@ -34,4 +34,23 @@ Public Class MojERacunTests
             Assert.Contains("EXCEPTION", log)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub InvoiceIsAcceptedOnceThenRefused()
+        Using servis As New Servis()
+            Using run As New ERacunRun("MojERacun", "ERacun.JSon", ERacunRun.MojERacunJson(ERacunRun.Invoice("8-1-1")))
+                run.Start(servis.Url & "moj-eracun/demo")
+                run.WaitFor("^ERacun v3.1 DEMO$")
+                run.Click(ERacunRun.SendButton)
+                run.Click("^OK$")
+                run.Close()
+                Assert.Equal("1 8-1-1", run.Read("status.txt"))
+                Assert.Contains("""StatusId"":1", run.Read("sendLog.txt"))
+            End Using
+            Using run As New ERacunRun("MojERacun", "ERacun.JSon", ERacunRun.MojERacunJson(ERacunRun.Invoice("8-1-1")))
+                run.Send(servis.Url & "moj-eracun/demo")
+                Assert.Equal("0 8-1-1", run.Read("status.txt"))
+            End Using
+        End Using
+    End Sub
 End Class

@@ -54,3 +54,29 @@ Public Class MojERacunTests
         End Using
     End Sub
 End Class
+
+Public Class IERacuniTests
+    <Fact>
+    Public Sub InvoiceIsAcceptedOnceThenRefusedAtTheInvoice()
+        Using servis As New Servis()
+            For Each status In {"1 Č-9-1", "0 Č-9-1"}
+                Using run As New ERacunRun("IERacun", "ERacun.xml", ERacunRun.Invoice("Č-9-1"))
+                    run.Send(servis.Url & "ie-racuni", Servis.OIB, Servis.Token, Servis.Username, Servis.Password)
+                    Assert.Equal(status, run.Read("status.txt"))
+                    ' The stand-in names the number it read from the Base64 of the XML's UTF-8 bytes.
+                    Assert.Contains("Račun Č-9-1 je", run.Read("sendLog.txt"))
+                End Using
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WrongTokenIsRefusedAtTheRequest()
+        Using servis As New Servis()
+            Using run As New ERacunRun("IERacun", "ERacun.xml", ERacunRun.Invoice("10-1-1"))
+                run.Send(servis.Url & "ie-racuni", Servis.OIB, "kriva", Servis.Username, Servis.Password)
+                Assert.Equal("0 10-1-1", run.Read("status.txt"))
+            End Using
+        End Using
+    End Sub
+End Class

@@ -215,7 +215,9 @@ Public Class formSend
         Dim b64InvoiceText = System.Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(_invoiceText))
         Dim jsonString As String = JsonConvert.SerializeObject(New With {.type = "INVOICE", .file = b64InvoiceText})
         Dim byteArray As Byte() = System.Text.Encoding.UTF8.GetBytes(jsonString)
-        request.GetRequestStream.Write(byteArray, 0, byteArray.Length)
+        Using requestStream = request.GetRequestStream
+            requestStream.Write(byteArray, 0, byteArray.Length)
+        End Using
 
         Dim response As WebResponse = request.GetResponse
         Dim serviceResponse As String

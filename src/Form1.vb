@@ -231,10 +231,9 @@ Public Class formSend
         ' exactly.
         Dim RequestSuccessful = CStr(JsonResponse("success"))
         Dim RequestStatus = CStr(JsonResponse("message"))
-        ' If the reply has no "data" object, this indexing throws. The click handler then reports
-        ' it as a communication error.
-        Dim InvoiceSuccessful = CStr(JsonResponse("data")("success"))
-        Dim InvoiceStatus = CStr(JsonResponse("data")("message"))
+        ' A reply with no "data" object, or a null one, gives no value here.
+        Dim InvoiceSuccessful = CStr(JsonResponse.SelectToken("data.success"))
+        Dim InvoiceStatus = CStr(JsonResponse.SelectToken("data.message"))
 
         ' Each check below returns. Any combination not matched, such as a missing data.success,
         ' falls through to the unknown-error branch.

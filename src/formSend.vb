@@ -87,7 +87,7 @@ Public Class formSend
         End If
 
         Try
-            _invoiceText = My.Computer.FileSystem.ReadAllText(invoicePath, System.Text.Encoding.UTF8)
+            _invoiceText = My.Computer.FileSystem.ReadAllText(invoicePath, Encoding.UTF8)
         Catch ex As Exception
             AppendTxtMessage("GREŠKA: Ne mogu pristupiti datoteci računa!")
             AppendLogMessage("EXCEPTION " & ex.Message)
@@ -212,9 +212,9 @@ Public Class formSend
 
         ' The XML invoice is sent as Base64 of its UTF-8 bytes inside
         ' {"type":"INVOICE","file":...}.
-        Dim b64InvoiceText = System.Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(_invoiceText))
+        Dim b64InvoiceText = Convert.ToBase64String(Encoding.UTF8.GetBytes(_invoiceText))
         Dim jsonString As String = JsonConvert.SerializeObject(New With {.type = "INVOICE", .file = b64InvoiceText})
-        Dim byteArray As Byte() = System.Text.Encoding.UTF8.GetBytes(jsonString)
+        Dim byteArray As Byte() = Encoding.UTF8.GetBytes(jsonString)
         Using requestStream = request.GetRequestStream
             requestStream.Write(byteArray, 0, byteArray.Length)
         End Using
@@ -305,12 +305,12 @@ Public Class formSend
         If _provider = ServiceProvider.MOJERACUN Then
             Dim JsonRacun = JObject.Parse(_invoiceText)
             Dim xmlToken As JToken = JsonRacun("File")
-            Dim Doc As New System.Xml.XmlDocument
+            Dim Doc As New XmlDocument
             ' For Moj-eRačun, the XML invoice is the string held in the JSON "File" property.
             Doc.LoadXml(CStr(xmlToken))
             invoiceNumber = Doc.GetElementsByTagName("cbc:ID").Item(0).InnerText
         Else
-            Dim Doc As New System.Xml.XmlDocument
+            Dim Doc As New XmlDocument
             Doc.LoadXml(_invoiceText)
             invoiceNumber = Doc.GetElementsByTagName("cbc:ID").Item(0).InnerText
         End If

@@ -304,10 +304,9 @@ Public Class formSend
         Dim invoiceNumber As String
         If _provider = ServiceProvider.MOJERACUN Then
             Dim JsonRacun = JObject.Parse(_invoiceText)
-            Dim xmlToken As JToken = JsonRacun("File")
             Dim Doc As New XmlDocument
             ' For Moj-eRačun, the XML invoice is the string held in the JSON "File" property.
-            Doc.LoadXml(CStr(xmlToken))
+            Doc.LoadXml(CStr(JsonRacun("File")))
             invoiceNumber = Doc.GetElementsByTagName("cbc:ID").Item(0).InnerText
         Else
             Dim Doc As New XmlDocument
